@@ -38,7 +38,7 @@ Public Class SerialDataListBox
             ' These brushes come from the colour properties and stay Nothing until those are
             ' set.
             tbrush = tbBrush
-            tfbrush = tfBrush
+            tfbrush = Me.tfBrush
         Else
             tbrush = rbBrush
             tfbrush = rfBrush
@@ -56,8 +56,8 @@ Public Class SerialDataListBox
 
         ' move the ascii part below the hex part if both do not fit in the list box width
         If e.State = DrawItemState.Selected Then
-            ' Alpha 127 lays a half-transparent tint of BackColor over the item.
-            Using b As New SolidBrush(Color.FromArgb(127, e.BackColor))
+            ' Alpha 127 lays a half-transparent tint of the highlight colour over the item.
+            Using b As New SolidBrush(Color.FromArgb(127, SystemColors.Highlight))
                 e.Graphics.FillRectangle(b, e.Bounds)
             End Using
 

@@ -49,4 +49,24 @@ Public Class SerialDataListBoxTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RowsArePaintedInTheirDirectionsColoursAndTheSelectedOneInNeither()
+        Dim box As SerialDataListBox = NewBox()
+        Dim h As Integer = box.Font.Height
+        Dim x As Integer = box.Width \ 2
+        box.Items.Add(New SerialDataPacket(New Byte() {&H41}, DataDirection.Transmit))
+        box.Items.Add(New SerialDataPacket(New Byte() {&H42}, DataDirection.Receive))
+        Using bmp As Bitmap = Paint(box)
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(x, h - 1).ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(x, 2 * h - 1).ToArgb())
+        End Using
+
+        box.SelectedIndex = 0
+        Using bmp As Bitmap = Paint(box)
+            Dim selected As Integer = bmp.GetPixel(x, h - 1).ToArgb()
+            Assert.NotEqual(Color.White.ToArgb(), selected)
+            Assert.NotEqual(Color.Red.ToArgb(), selected)
+        End Using
+    End Sub
+
 End Class
