@@ -329,8 +329,10 @@ Public Class ResizableListBox(Of T)
 
                 ' Re-draw
                 Me.Invalidate()
+                Me.OnSelectedIndexChanged(New EventArgs)
 
             ElseIf Value < m_Items.Count AndAlso Value >= -1 Then
+                Me.RemoveAllSelectedItems()
                 Me.AddSelectedItem(Value)
 
             End If
@@ -439,7 +441,7 @@ Public Class ResizableListBox(Of T)
 
         ' Create a MeasureItemEventArgs and raise MeasureItem.
         Using g As Graphics = Me.CreateGraphics
-            Dim e As New MeasureItemEventArgs(g, index)
+            Dim e As New MeasureItemEventArgs(g, index, Me.Font.Height)
             RaiseEvent MeasureItem(Me, e)
             m_ItemHeights.Item(index) = e.ItemHeight
         End Using
@@ -480,7 +482,7 @@ Public Class ResizableListBox(Of T)
 
         ' Create a MeasureItemEventArgs and raise MeasureItem.
         Using g As Graphics = Me.CreateGraphics
-            Dim args As New MeasureItemEventArgs(g, e.Index)
+            Dim args As New MeasureItemEventArgs(g, e.Index, Me.Font.Height)
             RaiseEvent MeasureItem(Me, args)
             ' Insert, not Add, keeps the heights aligned when an item goes in before the end.
             m_ItemHeights.Insert(e.Index, args.ItemHeight)
