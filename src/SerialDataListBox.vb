@@ -35,7 +35,7 @@ Public Class SerialDataListBox
         Dim tfbrush As Brush
 
         If sdp.Direction = DataDirection.Transmit Then
-            ' These brushes come from the colour properties and stay Nothing until those are
+            ' These brushes come from the colour properties and draw nothing until those are
             ' set.
             tbrush = tbBrush
             tfbrush = Me.tfBrush
@@ -151,12 +151,12 @@ Public Class SerialDataListBox
 
     ''' <summary>
     ''' Each colour setter disposes the previous brush and makes a new one. Setting an equal
-    ''' colour keeps the existing brush.
+    ''' colour keeps the existing brush, which starts as one of the empty colour.
     ''' </summary>
-    Private tbBrush As SolidBrush ' transparent back ground
-    Private rbBrush As SolidBrush
-    Private tfBrush As SolidBrush
-    Private rfBrush As SolidBrush
+    Private tbBrush As New SolidBrush(Color.Empty) ' transparent back ground
+    Private rbBrush As New SolidBrush(Color.Empty)
+    Private tfBrush As New SolidBrush(Color.Empty)
+    Private rfBrush As New SolidBrush(Color.Empty)
 
     Private _tfColor As Color
     Private _tbColor As Color

@@ -67,6 +67,12 @@ Public Class SerialDataListBoxTests
             Assert.NotEqual(Color.White.ToArgb(), selected)
             Assert.NotEqual(Color.Red.ToArgb(), selected)
         End Using
+
+        Dim plain As New SerialDataListBox()
+        plain.Items.Add(New SerialDataPacket(New Byte() {&H41}, DataDirection.Receive))
+        Using bmp As Bitmap = Paint(plain)
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(x \ 2, h \ 2).ToArgb())
+        End Using
     End Sub
 
 End Class
