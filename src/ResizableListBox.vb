@@ -464,12 +464,25 @@ Public Class ResizableListBox(Of T)
 
 #Region "Event Handlers"
     Private Sub Items_ItemUpdated(ByVal sender As Object, ByVal e As ItemEventArgs)
+        ' a replaced selected item stays selected as the new item
+        Dim k As Integer = m_SelectedItemIndices.IndexOf(e.Index)
+        If k >= 0 Then m_SelectedItems(k) = m_Items(e.Index)
         Me.RemeasureItem(e.Index)
     End Sub
 
     Private Sub Items_ItemRemoved(ByVal sender As Object, ByVal e As ItemEventArgs)
         ' remove the height markings
         If e.Index < m_ItemHeights.Count Then m_ItemHeights.RemoveAt(e.Index)
+
+        ' drop the removed item from the selection and move the later indices up
+        Dim k As Integer = m_SelectedItemIndices.IndexOf(e.Index)
+        If k >= 0 Then
+            m_SelectedItemIndices.RemoveAt(k)
+            m_SelectedItems.RemoveAt(k)
+        End If
+        For k = 0 To m_SelectedItemIndices.Count - 1
+            If m_SelectedItemIndices(k) > e.Index Then m_SelectedItemIndices(k) -= 1
+        Next
 
         ' Re-draw
         remeasureItems = False
@@ -479,6 +492,11 @@ Public Class ResizableListBox(Of T)
     Private Sub Items_ItemAdded(ByVal sender As Object, ByVal e As ItemEventArgs)
         Console.WriteLine(e.Index)
         If e.Index >= m_Items.Count Then Exit Sub
+
+        ' selected items at or after the insert move down one
+        For k As Integer = 0 To m_SelectedItemIndices.Count - 1
+            If m_SelectedItemIndices(k) >= e.Index Then m_SelectedItemIndices(k) += 1
+        Next
 
         ' Create a MeasureItemEventArgs and raise MeasureItem.
         Using g As Graphics = Me.CreateGraphics
@@ -497,7 +515,7 @@ Public Class ResizableListBox(Of T)
 #Region "Sub Classes"
     ''' <summary>
     ''' Raises its events after the base change, so handlers see the collection in its new
-    ''' state. Clear raises no ItemRemoved; it only asks the parent to redraw.
+    ''' state. Clear raises no ItemRemoved; it clears the parent's selection and asks it to redraw.
     ''' </summary>
     Public Class ItemCollection(Of TItem)
         Inherits Collection(Of TItem)
@@ -545,6 +563,7 @@ Public Class ResizableListBox(Of T)
         ' ClearItems
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
+            _parent.RemoveAllSelectedItems()
             _parent.Invalidate()
         End Sub
 

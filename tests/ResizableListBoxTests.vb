@@ -74,4 +74,24 @@ Public Class ResizableListBoxTests
         Assert.Equal(before + 1, list.Changes)
     End Sub
 
+    <Fact>
+    Public Sub InsertingRemovingAndClearingItemsKeepTheSelectionOnItsItems()
+        Dim list As New TestList()
+        list.ClickRow(2)
+        list.Items.Insert(0, "new")
+        Assert.Equal(New Integer() {3}, list.SelectedIndices)
+        list.Items(3) = "2"
+        list.Items.RemoveAt(0)
+        Assert.Equal(New Integer() {2}, list.SelectedIndices)
+        Assert.Equal("2", list.SelectedItem)
+        list.Items.RemoveAt(2)
+        Assert.Empty(list.SelectedIndices)
+        Assert.Empty(list.SelectedItems)
+
+        list.ClickRow(1)
+        list.Items.Clear()
+        list.Press(Keys.Up)
+        Assert.Empty(list.SelectedIndices)
+    End Sub
+
 End Class
