@@ -71,7 +71,7 @@ Public Class SerialDataListBoxTests
         Dim plain As New SerialDataListBox()
         plain.Items.Add(New SerialDataPacket(New Byte() {&H41}, DataDirection.Receive))
         Using bmp As Bitmap = Paint(plain)
-            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(x \ 2, h \ 2).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(plain.Width \ 2, plain.Font.Height \ 2).ToArgb())
         End Using
     End Sub
 
