@@ -48,10 +48,9 @@ Public Class SerialDataListBox
         Dim hexString As String = GetHexString(sdp)
         Dim asciiString As String = GetAsciiString(sdp)
 
-        ' Despite the names, these hold the one-line text widths, which are compared against
-        ' the control width.
-        Dim hexHeight As Single = e.Graphics.MeasureString(hexString, e.Font).Width
-        Dim asciiHeight As Single = e.Graphics.MeasureString(asciiString, e.Font).Width
+        ' The one-line text widths, which are compared against the control width.
+        Dim hexWidth As Single = e.Graphics.MeasureString(hexString, e.Font).Width
+        Dim asciiWidth As Single = e.Graphics.MeasureString(asciiString, e.Font).Width
 
 
         ' move the ascii part below the hex part if both do not fit in the list box width
@@ -65,13 +64,13 @@ Public Class SerialDataListBox
                 e.Graphics.DrawString(hexString, e.Font, tfb, e.Bounds)
 
                 If appSettings.DisplayAscii Then
-                    If hexHeight + asciiHeight > Me.Width Then
+                    If hexWidth + asciiWidth > Me.Width Then
 
                         ' The ASCII block starts below the rows the hex text takes. Example:
                         ' hex text 450 px wide in a 200 px control uses 450 \ 200 + 1 = 3
                         ' rows, so the ASCII begins three font heights down. This must match
                         ' the row count in MeasureItem.
-                        e.Graphics.DrawString(asciiString, e.Font, tfb, New Rectangle(e.Bounds.X, e.Bounds.Y + (CInt(hexHeight) \ Me.Width + 1) * Me.FontHeight, e.Bounds.Width, e.Bounds.Height - (CInt(hexHeight) \ Me.Width + 1) * Me.FontHeight), rightFormat)
+                        e.Graphics.DrawString(asciiString, e.Font, tfb, New Rectangle(e.Bounds.X, e.Bounds.Y + (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight, e.Bounds.Width, e.Bounds.Height - (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight), rightFormat)
                     Else
                         e.Graphics.DrawString(asciiString, e.Font, tfb, e.Bounds, rightFormat)
                     End If
@@ -83,9 +82,9 @@ Public Class SerialDataListBox
             e.Graphics.DrawString(hexString, e.Font, tfbrush, e.Bounds)
 
             If appSettings.DisplayAscii Then
-                If hexHeight + asciiHeight > Me.Width Then
+                If hexWidth + asciiWidth > Me.Width Then
 
-                    e.Graphics.DrawString(asciiString, e.Font, tfbrush, New Rectangle(e.Bounds.X, e.Bounds.Y + (CInt(hexHeight) \ Me.Width + 1) * Me.FontHeight, e.Bounds.Width, e.Bounds.Height - (CInt(hexHeight) \ Me.Width + 1) * Me.FontHeight), rightFormat)
+                    e.Graphics.DrawString(asciiString, e.Font, tfbrush, New Rectangle(e.Bounds.X, e.Bounds.Y + (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight, e.Bounds.Width, e.Bounds.Height - (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight), rightFormat)
                 Else
                     e.Graphics.DrawString(asciiString, e.Font, tfbrush, e.Bounds, rightFormat)
                 End If
