@@ -31,17 +31,17 @@ Public Class SerialDataListBox
         ' control.
         Dim sdp As SerialDataPacket = Items.Item(e.Index)
         If sdp Is Nothing Then Exit Sub
-        Dim tbrush As Brush ' transparent back ground
-        Dim tfbrush As Brush
+        Dim backBrush As Brush
+        Dim foreBrush As Brush
 
         If sdp.Direction = DataDirection.Transmit Then
             ' These brushes come from the colour properties and draw nothing until those are
             ' set.
-            tbrush = tbBrush
-            tfbrush = Me.tfBrush
+            backBrush = tbBrush
+            foreBrush = tfBrush
         Else
-            tbrush = rbBrush
-            tfbrush = rfBrush
+            backBrush = rbBrush
+            foreBrush = rfBrush
         End If
 
 
@@ -78,15 +78,15 @@ Public Class SerialDataListBox
 
             End Using
         Else
-            e.Graphics.FillRectangle(tbrush, e.Bounds)
-            e.Graphics.DrawString(hexString, e.Font, tfbrush, e.Bounds)
+            e.Graphics.FillRectangle(backBrush, e.Bounds)
+            e.Graphics.DrawString(hexString, e.Font, foreBrush, e.Bounds)
 
             If appSettings.DisplayAscii Then
                 If hexWidth + asciiWidth > Me.Width Then
 
-                    e.Graphics.DrawString(asciiString, e.Font, tfbrush, New Rectangle(e.Bounds.X, e.Bounds.Y + (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight, e.Bounds.Width, e.Bounds.Height - (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight), rightFormat)
+                    e.Graphics.DrawString(asciiString, e.Font, foreBrush, New Rectangle(e.Bounds.X, e.Bounds.Y + (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight, e.Bounds.Width, e.Bounds.Height - (CInt(hexWidth) \ Me.Width + 1) * Me.FontHeight), rightFormat)
                 Else
-                    e.Graphics.DrawString(asciiString, e.Font, tfbrush, e.Bounds, rightFormat)
+                    e.Graphics.DrawString(asciiString, e.Font, foreBrush, e.Bounds, rightFormat)
                 End If
             End If
         End If
@@ -152,7 +152,7 @@ Public Class SerialDataListBox
     ''' Each colour setter disposes the previous brush and makes a new one. Setting an equal
     ''' colour keeps the existing brush, which starts as one of the empty colour.
     ''' </summary>
-    Private tbBrush As New SolidBrush(Color.Empty) ' transparent back ground
+    Private tbBrush As New SolidBrush(Color.Empty)
     Private rbBrush As New SolidBrush(Color.Empty)
     Private tfBrush As New SolidBrush(Color.Empty)
     Private rfBrush As New SolidBrush(Color.Empty)
