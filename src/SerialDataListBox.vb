@@ -119,7 +119,7 @@ Public Class SerialDataListBox
             e.ItemHeight = (CInt(hexWidth) \ Me.Width + CInt(asciiWidth) \ Me.Width + 2) * Me.FontHeight
 
             ' Only ItemHeight is read by the base class.
-            e.ItemWidth = CInt(Math.Max(Math.Max(CSng(Me.Width), hexWidth), asciiWidth))
+            e.ItemWidth = CInt(Math.Max(Math.Max(Me.Width, hexWidth), asciiWidth))
         End If
 
     End Sub
